@@ -45,7 +45,7 @@ Imports System.Configuration.Install
             ' Check if PredatorAdmin is required to be restarted.
             If (Me("RESET") = "1") Then
                 exe_str = Me("TARGETDIR") & "PredatorAdmin.exe"
-                Common.Exec(exe_str, "/RESET", 10000)
+                Common.Exec(exe_str, "/RESET", 10)
             End If
 
             ' Check if Predator is required to be restarted.
@@ -84,7 +84,7 @@ Imports System.Configuration.Install
 
         ' Stop PredatorAdmin.
         exe_str = Me("TARGETDIR") & "PredatorAdmin.exe"
-        Common.Exec(exe_str, "/STOP", 10000)
+        Common.Exec(exe_str, "/STOP", 10)
     End Sub
 
     ''' <summary>

@@ -356,7 +356,7 @@ Friend Class CRegistry
             If (subkey_class Is Nothing = False) Then
 
                 Try
-                    subkey_class.CreateSubKey(subkey_str)
+                    subkey_class.CreateSubKey(subkey_str).Close()
                 Catch e_obj As Exception
                     bool_bool = False
                 End Try

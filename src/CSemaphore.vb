@@ -43,8 +43,11 @@ Friend Class CSemaphore
             Catch e_obj As Exception
             End Try
 
-            ' On a timeout or failure the handle is dropped, so the next Lock starts over.
-            If (bool_bool = False) Then mSemaphore_obj = Nothing
+            ' On a timeout or failure the handle is closed and dropped, so the next Lock starts over.
+            If (bool_bool = False) Then
+                mSemaphore_obj.Close()
+                mSemaphore_obj = Nothing
+            End If
         Else
             bool_bool = True
         End If
@@ -57,6 +60,7 @@ Friend Class CSemaphore
     Friend Sub Unlock()
         If mSemaphore_obj IsNot Nothing Then
             mSemaphore_obj.Release()
+            mSemaphore_obj.Close()
             mSemaphore_obj = Nothing
         End If
     End Sub

@@ -36,9 +36,9 @@ Public Class CAppLog
                 sw = System.IO.File.AppendText(path_str)
             End If
 
-            sw.WriteLine(Common.DateToIso8601(Now) & vbTab & line_str)
-
-            sw.Close()
+            Using sw
+                sw.WriteLine(Common.DateToIso8601(Now) & vbTab & line_str)
+            End Using
 
         Catch ex As Exception
 
@@ -308,6 +308,8 @@ Class Common
 
         Catch ex As Exception
 
+        Finally
+            If process_obj IsNot Nothing Then process_obj.Dispose()
         End Try
 
         Return done_bool
