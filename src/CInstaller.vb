@@ -38,7 +38,7 @@ Imports System.Configuration.Install
                    "but this installer is for 32-bit platforms only." & vbCrLf & _
                    "Uninstall Predator, and reinstall it using the 64-bit installer" & vbCrLf & _
                    "available at http://www.software-vendor.example/predator", _
-                    MsgBoxStyle.Question Or MsgBoxStyle.Critical Or MsgBoxStyle.SystemModal, "PREDATOR ERROR")
+                    MsgBoxStyle.Exclamation Or MsgBoxStyle.SystemModal, "PREDATOR ERROR")
         Else
             Dim exe_str As String
 
@@ -65,22 +65,20 @@ Imports System.Configuration.Install
         MyBase.Uninstall(stateSaver)
 
         ' Check if Predator is currently running.
-        Dim sem_obj As CSemaphore = New CSemaphore("PredatorGUI", 5000)
+        Dim sem_obj As CSemaphore = New CSemaphore(Common.GUI_SEMAPHORE_NAME, 5000)
         Dim exe_str As String
-        Dim b As Boolean
+        Dim retry_bool As Boolean
 
         Do
             If (sem_obj.Lock = True) Then
                 sem_obj.Unlock()
-                b = False
+                retry_bool = False
             Else
-                ' YesNo (4) Or OkCancel (1) gives 5, which is the Retry/Cancel button set
-                ' compared against below. Question (32) Or Critical (16) gives 48.
-                b = (MsgBox("Another version of Predator is still running." & vbCrLf & "Exit Predator now and click Retry.", _
-                        MsgBoxStyle.Question Or MsgBoxStyle.Critical Or MsgBoxStyle.YesNo Or MsgBoxStyle.SystemModal Or MsgBoxStyle.OkCancel, _
+                retry_bool = (MsgBox("Another version of Predator is still running." & vbCrLf & "Exit Predator now and click Retry.", _
+                        MsgBoxStyle.RetryCancel Or MsgBoxStyle.Exclamation Or MsgBoxStyle.SystemModal, _
                         "Predator Removal Warning") = MsgBoxResult.Retry)
             End If
-        Loop While (b)
+        Loop While (retry_bool)
 
         ' Stop PredatorAdmin.
         exe_str = Me("TARGETDIR") & "PredatorAdmin.exe"
