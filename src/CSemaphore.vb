@@ -23,7 +23,7 @@ Friend Class CSemaphore
     End Sub
 
     Friend Function Lock() As Boolean
-        Dim bool_bool As Boolean = False
+        Dim locked_bool As Boolean = False
 
         If (mSemaphore_obj Is Nothing) Then
             Dim created_bool As Boolean = False
@@ -39,19 +39,19 @@ Friend Class CSemaphore
             mSemaphore_obj = New Semaphore(1, 1, mName_str, created_bool, sem_sec)
 
             Try
-                bool_bool = mSemaphore_obj.WaitOne(mTimeout_int)
+                locked_bool = mSemaphore_obj.WaitOne(mTimeout_int)
             Catch e_obj As Exception
             End Try
 
             ' On a timeout or failure the handle is closed and dropped, so the next Lock starts over.
-            If (bool_bool = False) Then
+            If (locked_bool = False) Then
                 mSemaphore_obj.Close()
                 mSemaphore_obj = Nothing
             End If
         Else
-            bool_bool = True
+            locked_bool = True
         End If
-        Return bool_bool
+        Return locked_bool
     End Function
 
     ''' <summary>
