@@ -28,14 +28,14 @@ Friend Class CRegistry
     ''' either step throws, so the caller cannot carry on without the key.
     ''' </summary>
     Friend Shared Sub CreateLocalMachineAppKey()
-        Dim bool_bool As Boolean = False
+        Dim done_bool As Boolean = False
 
         If (CreateLocalMachineKey(REG_SECTION)) Then
-            bool_bool = _
+            done_bool = _
                 CreateLocalMachineSubkey(REG_SECTION, "Predator(B)")
         End If
 
-        If (bool_bool = False) Then
+        If (done_bool = False) Then
             Throw New Exception("CRegistry.CreateLocalMachineAppKey() failed")
         End If
     End Sub
@@ -50,9 +50,9 @@ Friend Class CRegistry
         End Get
 
         Set(ByVal value As String)
-            Dim bool_bool As Boolean = SetLocalMachineValue(REG_SECTION & "\Predator(B)", REG_INSTALLPATH, value)
+            Dim done_bool As Boolean = SetLocalMachineValue(REG_SECTION & "\Predator(B)", REG_INSTALLPATH, value)
 
-            If (bool_bool = False) Then
+            If (done_bool = False) Then
                 Throw New Exception("CRegistry.InstallPath(" & value & ") set failed")
             End If
         End Set
@@ -230,7 +230,7 @@ Friend Class CRegistry
     ''' </summary>
     Friend Overloads Shared Function set_reg_value(ByVal root_int As RegistryTree, _
        ByVal key_str As String, ByVal name_str As String, ByVal value_str As String) As Boolean
-        Dim bool_bool As Boolean = False
+        Dim done_bool As Boolean = False
         Dim key_class As Microsoft.Win32.RegistryKey
 
         ' Open the requested subkey.
@@ -240,13 +240,13 @@ Friend Class CRegistry
             Try
                 ' Set the value.
                 key_class.SetValue(name_str, value_str, Microsoft.Win32.RegistryValueKind.String)
-                bool_bool = True
+                done_bool = True
             Catch e_obj As Exception
             End Try
 
             key_class.Close()
         End If
-        Return bool_bool
+        Return done_bool
     End Function
 
     ''' <summary>
@@ -254,7 +254,7 @@ Friend Class CRegistry
     ''' </summary>
     Friend Overloads Shared Function set_reg_value(ByVal root_int As RegistryTree, _
        ByVal key_str As String, ByVal name_str As String, ByVal value_int As Integer) As Boolean
-        Dim bool_bool As Boolean = False
+        Dim done_bool As Boolean = False
         Dim key_class As Microsoft.Win32.RegistryKey
 
         ' Open the requested subkey.
@@ -264,13 +264,13 @@ Friend Class CRegistry
             Try
                 ' Set the value.
                 key_class.SetValue(name_str, value_int, Microsoft.Win32.RegistryValueKind.DWord)
-                bool_bool = True
+                done_bool = True
             Catch e_obj As Exception
             End Try
 
             key_class.Close()
         End If
-        Return bool_bool
+        Return done_bool
     End Function
 
     ''' <summary>
@@ -280,7 +280,7 @@ Friend Class CRegistry
     ''' </summary>
     Private Shared Function del_reg_value(ByVal root_int As RegistryTree, _
        ByVal key_str As String, ByVal name_str As String) As Boolean
-        Dim bool_bool As Boolean = False
+        Dim done_bool As Boolean = False
         Dim key_class As Microsoft.Win32.RegistryKey
 
         ' Open the requested subkey.
@@ -291,13 +291,13 @@ Friend Class CRegistry
             Try
                 ' Delete the value.
                 key_class.DeleteValue(name_str, False)
-                bool_bool = True
+                done_bool = True
             Catch e_obj As Exception
             End Try
 
             key_class.Close()
         End If
-        Return bool_bool
+        Return done_bool
     End Function
 
     ''' <summary>
@@ -308,7 +308,7 @@ Friend Class CRegistry
     ''' </summary>
     Private Shared Function create_reg_key(ByVal root_int As RegistryTree, _
         ByVal key_str As String) As Boolean
-        Dim bool_bool As Boolean = True
+        Dim done_bool As Boolean = True
         Dim key_class As Microsoft.Win32.RegistryKey
 
         key_class = open_reg_subkey(root_int, key_str, False)
@@ -322,18 +322,18 @@ Friend Class CRegistry
 
                 ' parent_str grows by one level on each pass. The loop stops at the first
                 ' level that fails, and that failure is returned.
-                While ((bool_bool = True) And (i_int <= UBound(level_str)))
-                    bool_bool = create_reg_subkey(root_int, parent_str, level_str(i_int))
+                While ((done_bool = True) And (i_int <= UBound(level_str)))
+                    done_bool = create_reg_subkey(root_int, parent_str, level_str(i_int))
                     parent_str &= "\" & level_str(i_int)
                     i_int += 1
                 End While
             Else
-                bool_bool = False
+                done_bool = False
             End If
         Else
             key_class.Close()
         End If
-        Return bool_bool
+        Return done_bool
     End Function
 
     ''' <summary>
@@ -343,32 +343,32 @@ Friend Class CRegistry
     ''' </summary>
     Private Shared Function create_reg_subkey(ByVal root_int As RegistryTree, _
        ByVal parent_key_str As String, ByVal subkey_str As String) As Boolean
-        Dim bool_bool As Boolean = True
+        Dim done_bool As Boolean = True
         Dim key_class As Microsoft.Win32.RegistryKey
 
         key_class = open_reg_subkey(root_int, parent_key_str & "\" & subkey_str, False)
         If key_class Is Nothing Then
 
-            Dim subkey_class As Microsoft.Win32.RegistryKey
+            Dim parent_key_class As Microsoft.Win32.RegistryKey
 
-            subkey_class = open_reg_subkey(root_int, parent_key_str, True)
+            parent_key_class = open_reg_subkey(root_int, parent_key_str, True)
 
-            If (subkey_class Is Nothing = False) Then
+            If (parent_key_class Is Nothing = False) Then
 
                 Try
-                    subkey_class.CreateSubKey(subkey_str).Close()
+                    parent_key_class.CreateSubKey(subkey_str).Close()
                 Catch e_obj As Exception
-                    bool_bool = False
+                    done_bool = False
                 End Try
 
-                subkey_class.Close()
+                parent_key_class.Close()
             Else
-                bool_bool = False
+                done_bool = False
             End If
         Else
             key_class.Close()
         End If
-        Return bool_bool
+        Return done_bool
     End Function
 
     ''' <summary>
@@ -378,7 +378,7 @@ Friend Class CRegistry
     ''' </summary>
     Private Shared Function del_reg_subkey(ByVal root_int As RegistryTree, _
         ByVal parent_key_str As String, ByVal subkey_str As String) As Boolean
-        Dim bool_bool As Boolean = True
+        Dim done_bool As Boolean = True
         Dim key_class As Microsoft.Win32.RegistryKey
 
         ' Open the parent key.
@@ -398,12 +398,12 @@ Friend Class CRegistry
                     ' Delete the key.
                     key_class.DeleteSubKey(subkey_str)
                 Catch e_obj As Exception
-                    bool_bool = False
+                    done_bool = False
                 End Try
             End If
             key_class.Close()
         End If
-        Return bool_bool
+        Return done_bool
     End Function
 
     ''' <summary>
@@ -440,7 +440,7 @@ Friend Class CRegistry
 
         If (user_name_str IsNot Nothing AndAlso Len(user_name_str) > 0) Then
             Dim int_sid_len, int_dom_name_len, int_use As Integer
-            Dim bool_bool As Boolean
+            Dim done_bool As Boolean
             Dim sid_ptr, ssid_ptr As IntPtr
             Dim dom_name_str As String
             Dim ptr As IntPtr
@@ -450,11 +450,11 @@ Friend Class CRegistry
             LookupAccountName(Nothing, user_name_str, ptr, int_sid_len, Nothing, int_dom_name_len, int_use)
             sid_ptr = Marshal.AllocHGlobal(int_sid_len)
             dom_name_str = Space(int_dom_name_len)
-            bool_bool = LookupAccountName(Nothing, user_name_str, sid_ptr, int_sid_len, dom_name_str, int_dom_name_len, int_use)
+            done_bool = LookupAccountName(Nothing, user_name_str, sid_ptr, int_sid_len, dom_name_str, int_dom_name_len, int_use)
 
             ' The string form is read only when both the lookup and the conversion succeed.
             ' sid_ptr is freed on every path.
-            If (bool_bool AndAlso ConvertSidToStringSid(sid_ptr, ssid_ptr)) Then
+            If (done_bool AndAlso ConvertSidToStringSid(sid_ptr, ssid_ptr)) Then
                 str_sid = Marshal.PtrToStringAuto(ssid_ptr)
                 Marshal.FreeHGlobal(ssid_ptr)
             End If
