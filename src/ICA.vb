@@ -7,18 +7,14 @@ Public Class CAppLog
         ByVal source_str As String, _
         ByVal text_str As String)
 
-        Dim str As String = source_str & vbTab & text_str
-
-        write_line(str)
+        write_line(source_str & vbTab & text_str)
 
     End Sub
 
 
     Friend Shared Sub LogException(ByVal ex_obj As System.Exception)
 
-        Dim str As String = ex_obj.GetType.FullName & ": " & ex_obj.Message & vbCrLf & ex_obj.StackTrace
-
-        write_line(str)
+        write_line(ex_obj.GetType.FullName & ": " & ex_obj.Message & vbCrLf & ex_obj.StackTrace)
 
     End Sub
 
